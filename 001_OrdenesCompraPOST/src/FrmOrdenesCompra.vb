@@ -68,8 +68,8 @@ Public Class FrmOrdenesCompra
             Me.Close()
         End If
 
-        If Not File.Exists(Path.GetPathRoot(Environment.SystemDirectory) & "SierraWebApi\OrdenesCompra_POST.lnk") Then
-            CreateShortCut(strName, Path.GetPathRoot(Environment.SystemDirectory) & "SierraWebApi\", "OrdenesCompra_POST")
+        If Not File.Exists(Path.GetPathRoot(Environment.SystemDirectory & "/") & "SierraWebApi\OrdenesCompra_POST.lnk") Then
+            CreateShortCut(strName, Path.GetPathRoot(Environment.SystemDirectory & "/") & "SierraWebApi\", "OrdenesCompra_POST")
         End If
 
         AddToTxbTask(strRes & vbCrLf & strRes2)

@@ -569,7 +569,7 @@ Public Class OpeCompras
                     Dim cot1 As New List(Of contenidoRemision)
                     Dim oct1 As Date = CDate(rwCont.Item("OpeDoc_Fec"))
                     Dim r As New remision With {
-                        .g = rwCont.Item("OpeDoc_Fac"),
+                        .remision = rwCont.Item("OpeDoc_Fac"),
                         .folio = rwCont.Item("OpeDoc_Cve"),
                         .almacen = rwCont.Item("OpeDoc_Alo"),
                         .almacen_nombre = rwCont.Item("OpeAlm_Desc"),

@@ -7,7 +7,7 @@ Imports log4net
 ''' Module-level state shared by every caller. ReadIniFile fills most of these fields, so it has to
 ''' run before the helpers that use them.
 ''' </summary>
-Module VarsSubs
+Public Module VarsSubs
 
 #Region "Global Vars"
 
@@ -101,7 +101,7 @@ Module VarsSubs
     ''' Root of the system drive plus SierraDocs. With Windows on C: this is C:\SierraDocs\, and the
     ''' INI file below is C:\SierraDocs\WebApi_App\Cfg\settings.ini.
     ''' </summary>
-    Public mPathDocs As String = System.IO.Path.GetPathRoot(Environment.SystemDirectory) + "SierraDocs\"
+    Public mPathDocs As String = System.IO.Path.GetPathRoot(Environment.SystemDirectory & "/") + "SierraDocs\"
     Public mPathAppDocs As String = mPathDocs + "WebApi_App\"
     Public mPathINIFile As String = mPathAppDocs + "Cfg\settings.ini"
     Public mPathDBFile As String = mPathAppDocs + "Cfg\ApiPOST.db"
@@ -717,7 +717,7 @@ Module VarsSubs
                 ' runs Create_DB and FixRemisionCve. Both check their own state, so running them
                 ' again afterwards changes nothing.
                 If CreateIniFile(stFileName) Then
-                    ReadIniFile(mPathINIFile)
+                    ReadIniFile(mPathINIFile, bolOrdenesCompra)
                 Else
                     Return False
                 End If
@@ -1194,7 +1194,7 @@ Module VarsSubs
     ''' Changes the table in place and returns the same instance. Only String columns are touched,
     ''' and DBNull there becomes an empty string.
     ''' </summary>
-    Friend Function Trim_Datatable(dt As DataTable) As DataTable
+    Public Function Trim_Datatable(dt As DataTable) As DataTable
         For Each myRow As DataRow In dt.Rows
             For Each myCol As DataColumn In dt.Columns
                 If myCol.DataType Is Type.GetType("System.String") Then
@@ -1647,9 +1647,9 @@ Module VarsSubs
                     sql_cmd.Parameters("@sucursal").Value = mStrEstablecimiento
 
                     sql_cmd.Parameters.Add("@remision", DbType.String)
-                    ' The remision column is filled from data.g, while conflicts are detected on
-                    ' cve.
-                    sql_cmd.Parameters("@remision").Value = data.g
+                    ' The remision column is filled from data.remision, while conflicts are
+                    ' detected on cve.
+                    sql_cmd.Parameters("@remision").Value = data.remision
 
                     sql_cmd.Parameters.Add("@cve", DbType.String)
                     ' cve is the document year followed by the folio, for example folio 1234 in
@@ -1800,7 +1800,7 @@ Module VarsSubs
                     ' All rows commit together. An exception before Commit disposes the
                     ' uncommitted transaction, so none of the list is written.
                     Using sql_tra As SQLiteTransaction = sqlite_con.BeginTransaction()
-                        For Each data In lstData
+                        For Each data As PdvOrders_Structures.ordenDeCompra In lstData
                             facturas = String.Empty
                             For Each item In data.surtidas
                                 facturas &= item.factura & "," & item.factura_uuid & "|"
@@ -1875,7 +1875,7 @@ Module VarsSubs
                 Using sql_cmd As New SQLiteCommand(strSQLQuery, sqlite_con)
                     sqlite_con.Open()
                     Using sql_tra As SQLiteTransaction = sqlite_con.BeginTransaction()
-                        For Each data In lstData
+                        For Each data As PdvOrders_Structures.remision In lstData
                             Dim fechaDoc As Date
 
                             fechaDoc = CDate(data.fecha)
@@ -1888,7 +1888,7 @@ Module VarsSubs
                             sql_cmd.Parameters("@sucursal").Value = mStrEstablecimiento
 
                             sql_cmd.Parameters.Add("@remision", DbType.String)
-                            sql_cmd.Parameters("@remision").Value = data.g
+                            sql_cmd.Parameters("@remision").Value = data.remision
 
                             sql_cmd.Parameters.Add("@cve", DbType.String)
                             sql_cmd.Parameters("@cve").Value = fechaDoc.Year.ToString & data.folio

@@ -1,0 +1,7 @@
+#!/bin/bash
+# Builds everything (both parts, stand-ins, tests) and runs the NUnit tests under Mono and Xvfb.
+set -e
+cd "$(dirname "$0")"
+dotnet build OrdenesCompra.slnx -nologo -v q -clp:ErrorsOnly
+runner=$(ls -d ~/.nuget/packages/nunit.consolerunner/3.16.3/tools)/nunit3-console.exe
+xvfb-run -a -s "-screen 0 1024x768x24" mono "$runner" tests/bin/Debug/net48/Tests.dll --noresult --work=tests/bin "$@"
