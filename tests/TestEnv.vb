@@ -10,6 +10,7 @@ Public Module TestEnv
         mPathINIFile = mPathAppDocs & "Cfg/settings.ini"
         mPathDBFile = mPathAppDocs & "Cfg/ApiPOST.db"
         mStrSQLiteConnString = "Data Source=" & mPathDBFile & ";Version=3;New=False;Compress=True;"
+        Directory.CreateDirectory(mPathAppDocs & "Cfg")
         Environment.SetEnvironmentVariable("TASKSCHEDULER_STORE", root & "tasks.txt")
         Return root
     End Function
