@@ -1453,8 +1453,8 @@ Public Module VarsSubs
                     sql_cmd.Parameters.Add("@lastDate", DbType.DateTime)
                     sql_cmd.Parameters("@lastDate").Value = Date.Now 'The purpose is not to save this date
 
-                    sql_cmd.Parameters.Add("@lastCount", DbType.Int32)
-                    sql_cmd.Parameters("@lastCount").Value = dataRun.lastCount
+                    sql_cmd.Parameters.Add("@LastCount", DbType.Int32)
+                    sql_cmd.Parameters("@LastCount").Value = dataRun.lastCount
 
                     sqlite_con.Open()
                     sql_cmd.ExecuteNonQuery()
