@@ -170,6 +170,7 @@ Public Class FrmOrdenesCompra
         Dim strRes As String = String.Empty
         Dim strResOCo As String = New String(String.Empty)
         Dim strResCat As String = New String(String.Empty)
+        Dim strResEntSal As String = String.Empty
         Dim intStrLen As Int32 = -1
         Dim strPath As String = mPathAppDocs & "Data\ordenesCompras.json"
         Dim dtStats As New DataTable
@@ -415,10 +416,10 @@ Public Class FrmOrdenesCompra
                 WriteActivityLog(strRes, 2, Nothing)
             End If
 
-            strResCat = strRes
+            strResEntSal = strRes
         End If
         stw2.Stop()
-        AddToTxbTask(strResOCo, strResCat)
+        AddToTxbTask(strResOCo, strResCat, strResEntSal)
 
         stwT.Stop()
 
