@@ -11,18 +11,14 @@ Public Class MainFormTests
         SaveIniFile(mPathINIFile, True)
     End Sub
 
-    Private Shared Function Find(Of T As Control)(form As Form, name As String) As T
-        Return DirectCast(form.Controls.Find(name, True)(0), T)
-    End Function
-
     <Test>
     Public Sub CrearTareaRegistersRepeatingPostAndNextStartListsIt()
         Using form As New FrmOrdenesCompra
             form.Show()
-            Find(Of NumericUpDown)(form, "NUpDw").Value = 15
-            Find(Of Button)(form, "BtnCrear").PerformClick()
+            FormSendTests.Find(Of NumericUpDown)(form, "NUpDw").Value = 15
+            FormSendTests.Find(Of Button)(form, "BtnCrear").PerformClick()
             Application.DoEvents()
-            StringAssert.Contains("repeat every 15 minutes", Find(Of TextBox)(form, "TxbTask").Text)
+            StringAssert.Contains("repeat every 15 minutes", FormSendTests.Find(Of TextBox)(form, "TxbTask").Text)
         End Using
 
         Dim task = New Microsoft.Win32.TaskScheduler.TaskService().RootFolder.Tasks.Single()
@@ -32,7 +28,7 @@ Public Class MainFormTests
         Using form As New FrmOrdenesCompra
             form.Show()
             Application.DoEvents()
-            StringAssert.Contains("Datos de tarea programada: ( At ", Find(Of TextBox)(form, "TxbTask").Text)
+            StringAssert.Contains("Datos de tarea programada: ( At ", FormSendTests.Find(Of TextBox)(form, "TxbTask").Text)
         End Using
     End Sub
 
