@@ -17,10 +17,6 @@ Public Class FormListTests
         StopSqlServer()
     End Sub
 
-    Private Shared Function Find(Of T As Control)(form As Form, name As String) As T
-        Return FormSendTests.Find(Of T)(form, name)
-    End Function
-
     ''' <summary>Opens FrmList through the main form's "------" button.</summary>
     Private Shared Function OpenList(main As FrmOrdenesCompra) As FrmList
         Find(Of Button)(main, "BtnDiasAnt").PerformClick()

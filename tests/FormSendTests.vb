@@ -30,10 +30,6 @@ Public Class FormSendTests
         StopSqlServer()
     End Sub
 
-    Friend Shared Function Find(Of T As Control)(form As Form, name As String) As T
-        Return DirectCast(form.Controls.Find(name, True)(0), T)
-    End Function
-
     ''' <summary>Clicks "Generar y Enviar Archivos" and waits until the background send has ended.</summary>
     Friend Shared Sub SendAndWait(form As FrmOrdenesCompra)
         Dim btn As Button = Find(Of Button)(form, "BtnSend")

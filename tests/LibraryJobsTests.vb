@@ -153,6 +153,22 @@ Public Class LibraryJobsTests
     End Sub
 
     <Test>
+    Public Sub FrmListBDOpeListsTheOrdersNarrowedByRfcAndDiscardedRfc()
+        ReadIniFile(mPathINIFile, True)
+        Using frm As New OrdenesCompraPOST.FrmList()
+            frm.Show()
+            Find(Of Button)(frm, "Button1").PerformClick()
+            Dim rows As BindingSource = CType(Find(Of DataGridView)(frm, "DgvOco").DataSource, BindingSource)
+            ' "Filtrar RFC Descartar" is checked by the button: AAA010101AA1 is left out.
+            Assert.AreEqual(2, rows.Count)
+            Find(Of CheckBox)(frm, "ChkFilterRFCDesc").Checked = False
+            Assert.AreEqual(3, rows.Count)
+            Find(Of TextBox)(frm, "TxbRFCFilter").Text = "BBB"
+            Assert.AreEqual("OC260001", rows.Cast(Of DataRowView)().Single()("OpeOco_Cve"))
+        End Using
+    End Sub
+
+    <Test>
     Public Sub ReadIniFileTakesTheOperationsYearFromBDSeg()
         Assert.IsTrue(ReadIniFile(mPathINIFile, True))
         Assert.AreEqual("201520162017201820192020202120222023202420252026", mStrYearVector)

@@ -15,10 +15,10 @@ Public Class MainFormTests
     Public Sub CrearTareaRegistersRepeatingPostAndNextStartListsIt()
         Using form As New FrmOrdenesCompra
             form.Show()
-            FormSendTests.Find(Of NumericUpDown)(form, "NUpDw").Value = 15
-            FormSendTests.Find(Of Button)(form, "BtnCrear").PerformClick()
+            Find(Of NumericUpDown)(form, "NUpDw").Value = 15
+            Find(Of Button)(form, "BtnCrear").PerformClick()
             Application.DoEvents()
-            StringAssert.Contains("repeat every 15 minutes", FormSendTests.Find(Of TextBox)(form, "TxbTask").Text)
+            StringAssert.Contains("repeat every 15 minutes", Find(Of TextBox)(form, "TxbTask").Text)
         End Using
 
         Dim task = New Microsoft.Win32.TaskScheduler.TaskService().RootFolder.Tasks.Single()
@@ -28,7 +28,7 @@ Public Class MainFormTests
         Using form As New FrmOrdenesCompra
             form.Show()
             Application.DoEvents()
-            StringAssert.Contains("Datos de tarea programada: ( At ", FormSendTests.Find(Of TextBox)(form, "TxbTask").Text)
+            StringAssert.Contains("Datos de tarea programada: ( At ", Find(Of TextBox)(form, "TxbTask").Text)
         End Using
     End Sub
 

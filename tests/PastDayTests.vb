@@ -10,7 +10,6 @@ Imports Newtonsoft.Json.Linq
 <TestFixture>
 Public Class PastDayTests
     Private Const Day As String = "20251120"
-    Private ReadOnly repo As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(PastDayTests).Assembly.Location), "../../../../"))
     Private port As Integer
     Private here As String
     Private savedDir As String
@@ -83,10 +82,10 @@ Public Class PastDayTests
         Directory.CreateDirectory(work & "/bdpdv")
         Using con As New SQLiteConnection("Data Source=" & work & "/bdpdv/BDPdv" & Day & "_Data.MDF;Version=3;")
             con.Open()
-            Using cmd As New SQLiteCommand(File.ReadAllText(repo & "stubs/SqlServer/data/BDPdv.sql"), con)
+            Using cmd As New SQLiteCommand(File.ReadAllText(RepoPath & "stubs/SqlServer/data/BDPdv.sql"), con)
                 cmd.ExecuteNonQuery()
             End Using
-            Using cmd As New SQLiteCommand(File.ReadAllText(repo & "examples/PastDay.sql"), con)
+            Using cmd As New SQLiteCommand(File.ReadAllText(RepoPath & "examples/PastDay.sql"), con)
                 cmd.Parameters.AddWithValue("@day", "2025-11-20")
                 cmd.ExecuteNonQuery()
             End Using
@@ -106,7 +105,7 @@ Public Class PastDayTests
     ''' "pdv\z7za.exe" beside here, and Process.Start starts here/z7za.exe.
     ''' </summary>
     Private Sub LayZ7za()
-        File.Copy(repo & "stubs/7zip/z7za.exe", here & "/z7za.exe")
-        File.Copy(repo & "stubs/7zip/z7za.exe", here & "\z7za.exe")
+        File.Copy(RepoPath & "stubs/7zip/z7za.exe", here & "/z7za.exe")
+        File.Copy(RepoPath & "stubs/7zip/z7za.exe", here & "\z7za.exe")
     End Sub
 End Class

@@ -25,29 +25,12 @@ Public Module SqlServerStandIn
             mHooked = True
         End If
         Dim port As Integer = FreePort()
-        Dim exe As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(SqlServerStandIn).Assembly.Location),
-                                                          "../../../../stubs/SqlServer/bin/Debug/net48/SqlServerStandIn.exe"))
-        mServer = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & port & " """ & dataFolder & """") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True})
-        Do
-            Dim line As String = mServer.StandardOutput.ReadLine()
-            If line Is Nothing Then Throw New Exception("SQL Server stand-in ended before listening")
-            If line.StartsWith("listening on") Then Exit Do
-        Loop
-        ' Nothing more comes on its standard output (Mono does not allow a switch to
-        ' BeginOutputReadLine after ReadLine).
+        mServer = StartStandIn("stubs/SqlServer/bin/Debug/net48/SqlServerStandIn.exe", port & " """ & dataFolder & """")
         Return port
     End Function
 
     Public Sub StopSqlServer()
-        If mServer IsNot Nothing Then
-            Try
-                mServer.Kill()
-                mServer.WaitForExit(5000)
-            Catch
-            End Try
-            mServer = Nothing
-        End If
+        StopStandIn(mServer)
     End Sub
 
     ''' <summary>A loopback port nothing listens on at the moment.</summary>

@@ -15,30 +15,12 @@ Public Module WebApiStandIn
         StopWebApi()
         Dim port As Integer = FreePort()
         ApiFolder = folder
-        Dim exe As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(WebApiStandIn).Assembly.Location),
-                                                          "../../../../stubs/WebApi/bin/Debug/net48/WebApiStandIn.exe"))
-        mApi = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & port & " " & ApiToken & " """ & folder & """") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True})
-        Do
-            Dim line As String = mApi.StandardOutput.ReadLine()
-            If line Is Nothing Then Throw New Exception("web API stand-in ended before listening")
-            If line.StartsWith("listening on") Then Exit Do
-        Loop
-        ' Keep reading so the stand-in never blocks on a full pipe.
-        Dim out As StreamReader = mApi.StandardOutput
-        Call New Threading.Thread(Sub() out.ReadToEnd()) With {.IsBackground = True}.Start()
+        mApi = StartStandIn("stubs/WebApi/bin/Debug/net48/WebApiStandIn.exe", port & " " & ApiToken & " """ & folder & """")
         Return port
     End Function
 
     Public Sub StopWebApi()
-        If mApi IsNot Nothing Then
-            Try
-                mApi.Kill()
-                mApi.WaitForExit(5000)
-            Catch
-            End Try
-            mApi = Nothing
-        End If
+        StopStandIn(mApi)
     End Sub
 
     ''' <summary>Points the three URIs of settings.ini at the stand-in, with token, and turns on both extra sends.</summary>
