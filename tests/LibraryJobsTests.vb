@@ -24,7 +24,10 @@ Public Class LibraryJobsTests
 
     <Test>
     Public Sub GetOrdersGivesOneTicketPerAccountWithItsProducts()
-        Dim resp As JObject = JObject.Parse(New PdvOrders().GetOrders("g", "127.0.0.1", "/orders", "1", "test", "GET"))
+        Dim orders As New PdvOrders()
+        orders.GetOrders("g", "127.0.0.1", "/orders", "1", "test", "GET")
+        ' A second call on the same instance answers the same, not the tables read twice.
+        Dim resp As JObject = JObject.Parse(orders.GetOrders("g", "127.0.0.1", "/orders", "1", "test", "GET"))
         Assert.AreEqual("200", CStr(resp("status")))
         Dim tickets As JArray = JArray.Parse(CStr(resp("ticket")))
         Assert.AreEqual(3, tickets.Count)
@@ -35,7 +38,9 @@ Public Class LibraryJobsTests
 
     <Test>
     Public Sub GenerateTicketsGivesTheClosedAccountsWithBarcodeAndPaymentsLargestFirst()
-        Dim resp As JObject = JObject.Parse(New PdvTickets().GenerateTickets("today"))
+        Dim pdv As New PdvTickets()
+        pdv.GenerateTickets("today")
+        Dim resp As JObject = JObject.Parse(pdv.GenerateTickets("today"))
         Assert.AreEqual("200", CStr(resp("status")))
         Dim tickets As JToken = resp("ticketsResponse")("ticket")
         Assert.AreEqual({345, 346}, tickets.Select(Function(t) CInt(t("numero"))).ToArray())
@@ -51,7 +56,9 @@ Public Class LibraryJobsTests
 
     <Test>
     Public Sub GenerateAuditoriaTotalsPaymentsCategoriesDiscountsAndCardsPerTerminal()
-        Dim data As JToken = JObject.Parse(CStr(New PdvAud().GenerateAuditoria("today", True)))("audResponse")("data")
+        Dim aud As New PdvAud()
+        aud.GenerateAuditoria("today", True)
+        Dim data As JToken = JObject.Parse(CStr(aud.GenerateAuditoria("today", True)))("audResponse")("data")
         Assert.AreEqual(158.8D, CDec(data("efectivo")))
         Assert.AreEqual(150D, CDec(data("tarjeta")))
         Assert.AreEqual(16D, CDec(data("cxc")))
@@ -114,17 +121,31 @@ Public Class LibraryJobsTests
         Assert.AreEqual(0, second.ordenesDeCompraResponse.ordenes_compra.Count)
         Assert.AreEqual(0, second.ordenesDeCompraResponse.remisiones.Count)
 
+        ' OC260001's recorded invoice FA100 now comes after a new one, FA099.
+        Execute("UPDATE OpeDoc SET OpeDoc_Fac = @p0, OpeDoc_Uuid = @p1 WHERE OpeDoc_Con = @p2", "FA099", "UUID-0099", "1")
+        Execute("INSERT INTO OpeDoc VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12)", "6", "C0006", "C",
+                "FA100", "2026-03-02 10:00:00", "001", "P001", "Proveedora del Norte SA", "UUID-0001", "0001", "125", "20", "1")
+        Dim withNewInvoice = ReadOrdenes().ordenesDeCompraResponse.ordenes_compra
+        Assert.AreEqual({"FA099", "FA100"}, withNewInvoice.Single().surtidas.Select(Function(f) f.factura).ToArray())
+        SaveOrdenesDeCompraSQLite(withNewInvoice)
+
+        Execute("UPDATE OpeMoc SET OpeMoc_Can = @p0 WHERE OpeMoc_Con = @p1", "12", "1")
+        Dim third = ReadOrdenes()
+        Assert.AreEqual("OC260001", third.ordenesDeCompraResponse.ordenes_compra.Single().folio)
+        Assert.AreEqual(250D, third.ordenesDeCompraResponse.ordenes_compra.Single().subtotal)
+    End Sub
+
+    ''' <summary>Runs sql on BDOpe with the values as @p0, @p1, ...; it must change one row.</summary>
+    Private Shared Sub Execute(sql As String, ParamArray values As String())
         Using con As New SqlConnection(mStrBDOpeConn)
-            Using cmd As New SqlCommand("UPDATE OpeMoc SET OpeMoc_Can = @can WHERE OpeMoc_Con = @con", con)
-                cmd.Parameters.AddWithValue("@can", "12")
-                cmd.Parameters.AddWithValue("@con", "1")
+            Using cmd As New SqlCommand(sql, con)
+                For i As Integer = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, values(i))
+                Next
                 con.Open()
                 Assert.AreEqual(1, cmd.ExecuteNonQuery())
             End Using
         End Using
-        Dim third = ReadOrdenes()
-        Assert.AreEqual("OC260001", third.ordenesDeCompraResponse.ordenes_compra.Single().folio)
-        Assert.AreEqual(250D, third.ordenesDeCompraResponse.ordenes_compra.Single().subtotal)
     End Sub
 
     Private Shared Function ReadOrdenes() As PdvOrders_Structures.ordenesDeCompraInternal

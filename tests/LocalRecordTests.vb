@@ -43,7 +43,8 @@ Public Class LocalRecordTests
             con.Open()
             Using cmd As New SQLiteCommand("CREATE TABLE ordenesDeCompra (ordenDeCompra VARCHAR(10) NOT NULL PRIMARY KEY, fecha DATETIME, subTotal DECIMAL, total DECIMAL, itemsCount INTEGER, facturas VARCHAR(1024), status VARCHAR(30), sucursal VARCHAR(5) NOT NULL, dateSent DATETIME);" &
                 "INSERT INTO ordenesDeCompra (ordenDeCompra, sucursal) VALUES ('OC1', '001');" &
-                "CREATE TABLE remisiones (remision VARCHAR(50) NOT NULL PRIMARY KEY, fecha DATETIME, subTotal DECIMAL, total DECIMAL, itemsCount INTEGER, status VARCHAR(30), sucursal VARCHAR(5) NOT NULL, dateSent DATETIME, statusSent INTEGER DEFAULT 1);", con)
+                "CREATE TABLE remisiones (remision VARCHAR(50) NOT NULL PRIMARY KEY, fecha DATETIME, subTotal DECIMAL, total DECIMAL, itemsCount INTEGER, status VARCHAR(30), sucursal VARCHAR(5) NOT NULL, dateSent DATETIME, statusSent INTEGER DEFAULT 1);" &
+                "INSERT INTO remisiones (remision, sucursal, dateSent) VALUES ('RM7', '001', '2025-11-20');", con)
                 cmd.ExecuteNonQuery()
             End Using
         End Using
@@ -52,6 +53,7 @@ Public Class LocalRecordTests
         CollectionAssert.IsSupersetOf(Tables(), {"ordenesDeCompra", "remisiones", "_remisiones_old", "lastRunOc", "entradassalidas", "parameters"})
         Assert.AreEqual("cve", Scalar("SELECT name FROM pragma_table_info('remisiones') WHERE pk = 1"))
         Assert.AreEqual(1L, Scalar("SELECT statusSent FROM ordenesDeCompra WHERE ordenDeCompra = 'OC1'"), "older rows count as sent")
+        Assert.AreEqual("RM7", Scalar("SELECT remision FROM remisiones"), "older remisiones are copied")
     End Sub
 
     <Test>
@@ -74,6 +76,15 @@ Public Class LocalRecordTests
         Next
         Assert.AreEqual("RM7", Scalar("SELECT remision FROM remisiones WHERE cve = '202677'"))
         Assert.AreEqual("F1,U1", Scalar("SELECT facturas FROM ordenesDeCompra"))
+    End Sub
+
+    <Test>
+    Public Sub BatchSaveFailingOnALaterRowSavesNothingAndSaysSo()
+        Create_DB()
+        Dim ok As New remision With {.remision = "RM7", .folio = "77", .fecha = "2026-03-02", .proveedor = "P1", .contenido = New List(Of contenidoRemision)}
+        Dim noProveedor As New remision With {.remision = "RM8", .folio = "78", .fecha = "2026-03-02", .contenido = New List(Of contenidoRemision)}
+        Assert.AreEqual(0, SaveRemisionesSQLite(New List(Of remision) From {ok, noProveedor}))
+        Assert.AreEqual(0L, Scalar("SELECT COUNT(*) FROM remisiones"))
     End Sub
 
     <Test>

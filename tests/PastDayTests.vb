@@ -73,6 +73,20 @@ Public Class PastDayTests
                                        End Sub)
     End Sub
 
+    <Test, Timeout(60000)>
+    Public Sub AnExtractorWithMoreErrorOutputThanAPipeHoldsIsReadToTheEnd()
+        LayBackup()
+        LayZ7za()
+        ' 7-Zip writes an error line for each entry it cannot write: here 200,000 bytes of them.
+        For Each z7za As String In {here & "/z7za.exe", here & "\z7za.exe"}
+            File.WriteAllText(z7za, "#!/bin/bash" & vbLf & "for i in $(seq 6250); do echo 'ERROR: Can not open output file'; done >&2" & vbLf & "exit 2" & vbLf)
+        Next
+        mPathMVCFiles = CurDir() & "\"
+        Assert.AreEqual("500", CStr(JObject.Parse(New PdvTickets().GenerateTickets(Day))("status")))
+        Assert.AreEqual(2, mExitCode)
+        Assert.AreEqual(200000, mStr7zMsgError.Replace(vbCrLf, vbLf).Length)
+    End Sub
+
     ''' <summary>
     ''' The backup of Day: bdpdv/BDPdv&lt;day&gt;_Data.MDF, the sample BDPdv changed by
     ''' examples/PastDay.sql (a SQLite file for the SQL Server stand-in), and an empty _Log.LDF.

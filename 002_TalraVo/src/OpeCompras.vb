@@ -300,14 +300,14 @@ Public Class OpeCompras
 
         'Comienza a leer la base de datos
         Try
-            ' Stays 404 only when no DataSet comes back.
+            ' Stays 404 when no DataSet, or one without tables after a failed read, comes back.
             internalObj.msg = "No Information"
             internalObj.success = False
             internalObj.status = "404"
 
             Dim dsCatalogs As DataSet = ReadBDOpeCatalogs()
 
-            If Not IsNothing(dsCatalogs) Then
+            If Not IsNothing(dsCatalogs) AndAlso dsCatalogs.Tables.Count > 0 Then
                 ' Each table is serialized to JSON and read back as a typed list, so the SQL
                 ' column aliases must match the property names of the target classes.
                 catalogo.insumos = JsonConvert.DeserializeObject(Of List(Of insumos))(JsonConvert.SerializeObject(dsCatalogs.Tables("insumos")).ToString)
@@ -454,6 +454,8 @@ Public Class OpeCompras
                                     End Using
                                 End Using
                             End Using
+                            ' Trimmed like the other tables, so OpeMov_Ins matches the idxOpeIns keys.
+                            dtFact = Trim_Datatable(dtFact)
 
                             jsonFacturaContenidoArr.Clear()
 
@@ -598,6 +600,7 @@ Public Class OpeCompras
                             End Using
                         End Using
                     End Using
+                    dtFact = Trim_Datatable(dtFact)
 
                     cot1.Clear()
 
@@ -702,8 +705,7 @@ Public Class OpeCompras
             respEntradasSalidas.entradas = entradasArray
             respEntradasSalidas.salidas = salidasArray
 
-            ' When the read failed before adding tables, the response keeps the empty lists set
-            ' above.
+            ' When the read failed before adding tables, the Else below ends the call with 500.
             If Not IsNothing(dsResult) And dsResult.Tables.Count > 0 Then
 
                 Dim dtOpeDoc, dtOpeMovEntradas, dtOpeMovSalidas, dtOpeMov As New DataTable
@@ -854,6 +856,8 @@ Public Class OpeCompras
 
                 stats.Rows.Add(row)
 
+            Else
+                Throw New Exception("Error en BDOpe")
             End If
 
             internalObj.stats = stats
@@ -1164,18 +1168,18 @@ FROM
 
                 Dim rfcFiltrar As Boolean = False
                 ' mStrRFCDescartar is a comma-separated list of supplier RFCs whose orders are
-                ' left out. Entries are not trimmed, and quotes are doubled for the literal, so
-                ' "A,B" becomes 'A','B'.
+                ' left out. Entries are trimmed, and quotes are doubled for the literal, so
+                ' "A, B" becomes 'A','B'. Orders with no supplier RFC are kept.
                 If Not String.IsNullOrEmpty(mStrRFCDescartar) Then
                     Dim lRFC() As String = mStrRFCDescartar.Split(",")
                     For Each str As String In lRFC
-                        rfcOrden &= "'" & str.Replace("'", "''") & "',"
+                        rfcOrden &= "'" & str.Trim.Replace("'", "''") & "',"
                         rfcFiltrar = True
                     Next
                     If rfcFiltrar Then
                         ' Drops the trailing comma left by the loop.
                         rfcOrden = rfcOrden.Substring(0, rfcOrden.Length - 1)
-                        strSQLQuery += vbCrLf & "WHERE OpePrv.OpePrv_Rfc NOT IN (" & rfcOrden & ")"
+                        strSQLQuery += vbCrLf & "WHERE OpePrv.OpePrv_Rfc IS NULL OR OpePrv.OpePrv_Rfc NOT IN (" & rfcOrden & ")"
                     End If
                 End If
 
@@ -1416,8 +1420,8 @@ WHERE
                                     Dim fsExisteUUID As Boolean = False
 
                                     ' k1 starts True, so an order with no linked invoices passes
-                                    ' this check. Inside the loop k1 is rewritten for each invoice
-                                    ' row.
+                                    ' this check. It turns False at the first invoice row not
+                                    ' recorded, and the loop stops there.
                                     Dim k1 As Boolean = True
 
                                     For Each drw2 As DataRow In dt2.Rows
@@ -1434,11 +1438,13 @@ WHERE
                                             k1 = True
                                         Else
                                             k1 = False
+                                            Exit For
                                         End If
                                     Next
 
                                     ' A recorded entry without a UUID part counts as a match for
-                                    ' any UUID.
+                                    ' any UUID. kU turns False at the first invoice row whose
+                                    ' UUID is not recorded.
                                     Dim kU As Boolean = True
                                     For Each drw2 As DataRow In dt2.Rows
                                         kU = False
@@ -1461,6 +1467,7 @@ WHERE
                                             kU = True
                                         Else
                                             kU = False
+                                            Exit For
                                         End If
                                     Next
 

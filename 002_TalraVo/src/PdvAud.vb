@@ -219,9 +219,8 @@ Public Class PdvAud
                             ' The discount share is the 943 payment divided by the account's Sub
                             ' plus Iva. For example, a 50 payment on an account of 200 gives 0.25,
                             ' and each category's lines on that account add 0.25 of their amount.
-                            ' A zero Sub plus Iva throws DivideByZeroException, and the outer
-                            ' Catch then ends the loop for every remaining account.
-                            decFactoriva = dcmPdvCta_Sub_Iva / dcmPdvCdx_Sub_Iva
+                            ' An account with a zero Sub plus Iva keeps a share of 0.
+                            If dcmPdvCdx_Sub_Iva <> 0 Then decFactoriva = dcmPdvCta_Sub_Iva / dcmPdvCdx_Sub_Iva
                             '
                             For Each item In dictClasificacion
                                 sqlFilter = String.Empty
@@ -512,6 +511,10 @@ Public Class PdvAud
         '
         Dim strSQLQuery As String = "SELECT * FROM PdvPlu"
         Try
+            ' Fill adds to the rows already held, so the rows of an earlier call are dropped first.
+            For Each dt As DataTable In {dtPdvPlu, dtPdvEmp, dtPdvCta, dtPdvCdx, dtPdvPag, dtPdvPos, dtPdvPrm}
+                dt.Clear()
+            Next
             '
             Using mySqlConn As New Data.SqlClient.SqlConnection(StrBDPdvConn)
                 '

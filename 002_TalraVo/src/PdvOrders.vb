@@ -167,6 +167,10 @@ Public Class PdvOrders
 
         Try
             Dim strSqlQSel As String = ""
+            ' Fill adds to the rows already held, so the rows of an earlier call are dropped first.
+            For Each dt As DataTable In {dtPdvPlu, dtPdvEmp, dtPdvCta, dtPdvCdx, dtPdvPag, dtPdvPos}
+                dt.Clear()
+            Next
 
             strSqlQSel = "SELECT * FROM PdvPlu"
             Using conexionSQL As New SqlConnection(mStrBDPdvConn)

@@ -313,6 +313,10 @@ Public Class PdvTickets
     Public Function ReadTables(StrBDPdvConn As String) As Boolean
         Dim strQuery As String
         Try
+            ' Fill adds to the rows already held, so the rows of an earlier call are dropped first.
+            For Each dt As DataTable In {dtPdvPlu, dtPdvEmp, dtPdvCta, dtPdvCdx, dtPdvPag, dtPdvPos, dtPdvPrm}
+                dt.Clear()
+            Next
 
             strQuery = "SELECT * FROM PdvPlu"
             Using conexion As New SqlConnection(StrBDPdvConn)
@@ -414,6 +418,10 @@ Public Class PdvTickets
     Public Function PdvDataTables2() As Boolean
         Try
             Dim strQuery As String
+            ' Fill adds to the rows already held, so the rows of an earlier call are dropped first.
+            For Each dt As DataTable In {dtPdvPlu, dtPdvEmp, dtPdvCta, dtPdvCdx, dtPdvPag, dtPdvPos, dtPdvPrm}
+                dt.Clear()
+            Next
 
             strQuery = "SELECT * FROM PdvPlu"
             Using conexion As New SqlConnection(mStrBDPdvConn)

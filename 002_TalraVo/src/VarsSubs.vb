@@ -188,7 +188,7 @@ Public Module VarsSubs
                 Return True
             Else
                 If CreateIniFile_old(mPathINIFile) Then
-                    ReadIniFile(mPathINIFile)
+                    Return ReadIniFile(mPathINIFile)
                 Else
                     Return False
                 End If
@@ -210,6 +210,7 @@ Public Module VarsSubs
         WritePrivateProfileString("SierraPdvApi", "BDPdv_SQLServer", Dns.GetHostName().ToString() + "\SQLEXPRESS,1433", stFileName)
         WritePrivateProfileString("SierraPdvApi", "Reservacion_Plu", "11101", stFileName)
         WritePrivateProfileString("Auditoria", "Establecimiento", "01", stFileName)
+        Return True
     End Function
 
     ''' <summary>
@@ -377,10 +378,12 @@ Public Module VarsSubs
                 sql_cmd.CommandText = tmpString
                 sql_cmd.ExecuteNonQuery()
 
+                ' The older rows have no cve or proveedor: cve takes their remision, which was
+                ' their key (FixRemisionCve then prefixes the year), and proveedor stays empty.
                 tmpString = "
-                    INSERT INTO 'main'.'remisiones' ([remision], [fecha], [subTotal], [total],
+                    INSERT INTO 'main'.'remisiones' ([remision], [cve], [fecha], [proveedor], [subTotal], [total],
                     [itemsCount], [status], [sucursal], [dateSent], [statusSent])
-                    SELECT [remision], [fecha], [subTotal], [total], [itemsCount], [status],
+                    SELECT [remision], [remision], [fecha], '', [subTotal], [total], [itemsCount], [status],
                     [sucursal], [dateSent], [statusSent]
                     FROM 'main'.'_remisiones_old';"
                 sql_cmd.CommandText = tmpString
@@ -717,7 +720,7 @@ Public Module VarsSubs
                 ' runs Create_DB and FixRemisionCve. Both check their own state, so running them
                 ' again afterwards changes nothing.
                 If CreateIniFile(stFileName) Then
-                    ReadIniFile(mPathINIFile, bolOrdenesCompra)
+                    ReadIniFile(stFileName, bolOrdenesCompra)
                 Else
                     Return False
                 End If
@@ -1260,6 +1263,8 @@ Public Module VarsSubs
                 SQLCmdDrop = False
             End If
 
+            ' True either way: no database of that name is left, which is what the callers need
+            ' before they attach the backup's.
             Return True
         Catch ex As Exception
             WriteActivityLog(Reflection.MethodBase.GetCurrentMethod().Name.ToString, 2, ex)
@@ -1378,15 +1383,21 @@ Public Module VarsSubs
                 Dim strOutput As String
                 Dim strErrOutput As String
 
+                ' The error output is read at the same time, so neither pipe fills up and blocks
+                ' the extractor.
+                Dim errReading As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+                    Sub()
+                        While Not ipStreamError.EndOfStream()
+                            strErrOutput = ipStreamError.ReadLine()
+                            mStr7zMsgError = mStr7zMsgError & strErrOutput & vbCrLf
+                        End While
+                    End Sub)
+
                 While Not ipStreamOutput.EndOfStream()
                     strOutput = ipStreamOutput.ReadLine()
                     mStr7zMsg = mStr7zMsg & strOutput & vbCrLf
                 End While
-
-                While Not ipStreamError.EndOfStream()
-                    strErrOutput = ipStreamError.ReadLine()
-                    mStr7zMsgError = mStr7zMsgError & strErrOutput & vbCrLf
-                End While
+                errReading.Wait()
 
                 ipStreamWrite.Close()
                 .WaitForExit()
@@ -1854,6 +1865,8 @@ Public Module VarsSubs
             End Using
         Catch ex As Exception
             WriteActivityLog("Error SaveOrdenesDeCompraSQLite - ", 2, ex)
+            ' The transaction was rolled back, so nothing was saved.
+            SaveOrdenesDeCompraSQLite = 0
         End Try
     End Function
 
@@ -1928,6 +1941,7 @@ Public Module VarsSubs
             End Using
         Catch ex As Exception
             WriteActivityLog("Error SaveOrdenesDeCompraSQLite - ", 2, ex)
+            SaveRemisionesSQLite = 0
         End Try
     End Function
 
@@ -2028,6 +2042,7 @@ Public Module VarsSubs
             End Using
         Catch ex As Exception
             WriteActivityLog("Error SaveOrdenesDeCompraSQLite - ", 2, ex)
+            SaveEntradasSalidasSQLite = 0
         End Try
     End Function
 
