@@ -43,6 +43,8 @@ Public Class FormListTests
 
                 Find(Of TextBox)(list, "TxbOcoFilter").Text = "0002"
                 Assert.AreEqual(1, Rows(list).Count)
+                Find(Of TextBox)(list, "TxbOcoFilter").Text = "[0002]"
+                Assert.AreEqual(0, Rows(list).Count)
                 Find(Of TextBox)(list, "TxbOcoFilter").Text = ""
 
                 RowOf(list, "ordenDeCompra", "OC260001").Selected = True

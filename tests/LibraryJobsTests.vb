@@ -182,10 +182,31 @@ Public Class LibraryJobsTests
             Dim rows As BindingSource = CType(Find(Of DataGridView)(frm, "DgvOco").DataSource, BindingSource)
             ' "Filtrar RFC Descartar" is checked by the button: AAA010101AA1 is left out.
             Assert.AreEqual(2, rows.Count)
+            Find(Of Button)(frm, "Button1").PerformClick()
+            Assert.AreEqual(2, rows.Count, "a second load, with the box already checked")
             Find(Of CheckBox)(frm, "ChkFilterRFCDesc").Checked = False
             Assert.AreEqual(3, rows.Count)
             Find(Of TextBox)(frm, "TxbRFCFilter").Text = "BBB"
             Assert.AreEqual("OC260001", rows.Cast(Of DataRowView)().Single()("OpeOco_Cve"))
+            Find(Of TextBox)(frm, "TxbRFCFilter").Text = "B[B"
+            Assert.AreEqual(0, rows.Count)
+        End Using
+    End Sub
+
+    <Test>
+    Public Sub FrmOcoBDOpeKeepsTheDiscardedRfcOnASecondLoadAndTakesQuotesAndBracketsInItsFilters()
+        ReadIniFile(mPathINIFile, True)
+        Using frm As New OrdenesCompraPOST.FrmOco()
+            frm.Show()
+            Find(Of Button)(frm, "Button1").PerformClick()
+            Find(Of Button)(frm, "Button1").PerformClick()
+            Dim rows As BindingSource = CType(Find(Of DataGridView)(frm, "DgvOco").DataSource, BindingSource)
+            Assert.AreEqual(2, rows.Count)
+            Find(Of TextBox)(frm, "TxbRFCFilter").Text = "O'B[B]"
+            Assert.AreEqual(0, rows.Count)
+            Find(Of Button)(frm, "Button2").PerformClick()
+            Find(Of TextBox)(frm, "TxbOcoFilter").Text = "O'C[2]"
+            Assert.AreEqual(0, rows.Count)
         End Using
     End Sub
 

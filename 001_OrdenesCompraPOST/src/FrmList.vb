@@ -505,10 +505,10 @@ Public Class FrmList
     Private Sub TxbOcoFilter_TextChanged(sender As Object, e As EventArgs) Handles TxbOcoFilter.TextChanged
         If bolOco Then
             ' The typed text matches anywhere in the order number. Quotes are doubled for the
-            ' DataView expression, while * and % act as wildcards. Colours are reapplied because
-            ' changing the filter rebuilds the grid rows and drops their cell styles. This box
-            ' filters only the sent purchase-order list.
-            bsOco.Filter = "ordenDeCompra LIKE '%" & TxbOcoFilter.Text.Trim.Replace("'", "''") & "%'"
+            ' DataView expression and brackets escaped as [[] and []], while * and % act as
+            ' wildcards. Colours are reapplied because changing the filter rebuilds the grid rows
+            ' and drops their cell styles. This box filters only the sent purchase-order list.
+            bsOco.Filter = "ordenDeCompra LIKE '%" & RegularExpressions.Regex.Replace(TxbOcoFilter.Text.Trim.Replace("'", "''"), "[\[\]]", "[$0]") & "%'"
             DGVColors(DgvOco)
         End If
     End Sub
@@ -578,7 +578,9 @@ FROM
         TxbRFCFilter.Visible = True
         ChkFilterRFCDesc.Visible = True
         ' Checking the box after the rows are bound raises CheckedChanged when it was unchecked,
-        ' and that handler builds the exclusion filter over the new data.
+        ' and that handler builds the exclusion filter over the new data. When it was already
+        ' checked no event comes, so the filter that ReadBDOpe cleared is applied again here.
+        If ChkFilterRFCDesc.Checked Then OcoFilter()
         ChkFilterRFCDesc.Checked = True
     End Sub
 
@@ -620,11 +622,10 @@ FROM
         If ChkFilterRFCDesc.Checked Then
             Dim rfcs As String = String.Empty
             Dim bolRFC As Boolean = False
-            ' Entries are split on commas without trimming, so "A, B" yields 'A' and ' B', and the
-            ' space becomes part of the second tax ID.
+            ' Entries are split on commas and trimmed, so "A, B" yields 'A' and 'B'.
             Dim arrRfcsDesc() As String = mStrRFCDescartar.Split(",")
             For Each rfc As String In arrRfcsDesc
-                rfcs &= "'" & rfc.Replace("'", "''") & "',"
+                rfcs &= "'" & rfc.Trim.Replace("'", "''") & "',"
                 bolRFC = True
             Next
             If bolRFC Then
@@ -644,7 +645,7 @@ FROM
         If bolOco = False Then
             ' Runs only outside the sent-order list. The RFC text matches anywhere in OpePrv_Rfc,
             ' and filt appends the exclusion clause if one is set.
-            bsOco.Filter = "OpePrv_Rfc LIKE '%" & TxbRFCFilter.Text.Trim.Replace("'", "''") & "%'" & filt
+            bsOco.Filter = "OpePrv_Rfc LIKE '%" & RegularExpressions.Regex.Replace(TxbRFCFilter.Text.Trim.Replace("'", "''"), "[\[\]]", "[$0]") & "%'" & filt
             DgvOco.ClearSelection()
             DgvOco.Refresh()
             DgvOco.ClearSelection()

@@ -228,7 +228,8 @@ Public Class FrmOco
     End Sub
     Private Sub TxbOcoFilter_TextChanged(sender As Object, e As EventArgs) Handles TxbOcoFilter.TextChanged
         If bolOco = True Then
-            bsOco.Filter = "ordenDeCompra LIKE '%" + TxbOcoFilter.Text.Trim + "%'"
+            ' Quotes are doubled and brackets escaped as [[] and []], so they match literally.
+            bsOco.Filter = "ordenDeCompra LIKE '%" + RegularExpressions.Regex.Replace(TxbOcoFilter.Text.Trim.Replace("'", "''"), "[\[\]]", "[$0]") + "%'"
             ' Applying the filter rebuilds the grid rows and drops their cell styles, so the
             ' colours are painted again.
             DGVColors(DgvOco)
@@ -307,7 +308,9 @@ FROM
         TxbRFCFilter.Visible = True
         ChkFilterRFCDesc.Visible = True
         ' ReadBDOpe has already set bolOco to False. That lets the CheckedChanged event raised
-        ' here apply the exclusion filter to the freshly loaded data.
+        ' here apply the exclusion filter to the freshly loaded data. A box that was already
+        ' checked raises no event, so the filter that ReadBDOpe cleared is applied again here.
+        If ChkFilterRFCDesc.Checked Then OcoFilter()
         ChkFilterRFCDesc.Checked = True
     End Sub
     Private Sub BtnInfo_Click(sender As Object, e As EventArgs) Handles BtnInfo.Click
@@ -342,10 +345,10 @@ FROM
         If ChkFilterRFCDesc.Checked Then
             Dim cstrRFC As String = String.Empty
             Dim boltemp As Boolean = False
-            ' For example, a list of "A,B" produces " AND OpePrv_Rfc NOT IN ('A','B')". The list
-            ' entries are quoted exactly as stored, with no trimming.
+            ' For example, a list of "A, B" produces " AND OpePrv_Rfc NOT IN ('A','B')". The list
+            ' entries are trimmed and their quotes doubled.
             For Each s As String In mStrRFCDescartar.Split(",")
-                cstrRFC += "'" + s + "',"
+                cstrRFC += "'" + s.Trim.Replace("'", "''") + "',"
                 boltemp = True
             Next
             If boltemp Then
@@ -362,7 +365,7 @@ FROM
     End Sub
     Public Sub OcoFilter()
         If bolOco = False Then
-            bsOco.Filter = "OpePrv_Rfc LIKE '%" + TxbRFCFilter.Text.Trim + "%'" + filt
+            bsOco.Filter = "OpePrv_Rfc LIKE '%" + RegularExpressions.Regex.Replace(TxbRFCFilter.Text.Trim.Replace("'", "''"), "[\[\]]", "[$0]") + "%'" + filt
             DgvOco.ClearSelection()
             DgvOco.Refresh()
             DgvOco.ClearSelection()

@@ -261,6 +261,9 @@ Public Class FrmOrdenesCompra
                 WriteActivityLog(strRes, 2, ex)
             End Try
             stw12.Stop()
+        Else
+            strRes = "Error Generating file: " & mPathAppDocs & "Data\ordenDeCompra.json - " & ordInt.status & " - " & ordInt.msg
+            WriteActivityLog(strRes, 2, Nothing)
         End If
 
         strResOCo = strRes
@@ -331,7 +334,7 @@ Public Class FrmOrdenesCompra
                     WriteActivityLog(strRes, 2, ex)
                 End Try
             Else
-                strRes = "Error Generating file: " & strPath & " - " & catDeser.status & " - " & catDeser.msg
+                strRes = "Error Generating file: " & mPathAppDocs & "Data\catalogos.json - " & catDeser.status & " - " & catDeser.msg
                 WriteActivityLog(strRes, 2, Nothing)
             End If
             strResCat = strRes
@@ -562,7 +565,8 @@ Public Class FrmOrdenesCompra
     End Sub
 
     Private Sub BGWCompras_DoWork(sender As Object, e As DoWorkEventArgs) Handles BGWOrdenesCompra.DoWork
-        SaveIni()
+        ' SaveIni reads the form's controls, so it runs on the form's thread.
+        Invoke(New MethodInvoker(AddressOf SaveIni))
         SendFiles("today")
     End Sub
 
