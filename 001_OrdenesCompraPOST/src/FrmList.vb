@@ -22,7 +22,7 @@ Public Class FrmList
     Dim filt As String
     Dim bolEntSal As Boolean = False
 
-    Private Sub FrmOco_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub FrmList_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         BtnInfo.Visible = False
         ' Marking stays disabled until ReadOco has bound a list it can update.
         BtnDel.Enabled = False
@@ -597,7 +597,7 @@ FROM
     ''' The previous list is kept so that a cancel restores it. This handler reads the outcome from
     ''' mBolInputBoxCancel and mstrInputBoxResponse, and the INI file is written in either case.
     ''' </summary>
-    Private Sub Button3_Click(sender As Object, e As EventArgs) Handles BtnDesc.Click
+    Private Sub BtnDesc_Click(sender As Object, e As EventArgs) Handles BtnDesc.Click
         Dim rfcs As String = mStrRFCDescartar
         Dim frm As New FrmInput
         frm.ShowDialog()
@@ -656,7 +656,7 @@ FROM
     ''' Same pattern as the tax-ID list: a cancel restores the old prefix, and the INI file is saved
     ''' either way.
     ''' </summary>
-    Private Sub Button3_Click_1(sender As Object, e As EventArgs) Handles Button3.Click
+    Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
         Dim [rem] As String = mStrRemisionesPrefijo
         Dim frm As New FrmInputRemPref
         frm.ShowDialog()

@@ -323,7 +323,7 @@ FROM
     ''' reaches the grid filter only the next time the checkbox changes, because filt is built
     ''' there.
     ''' </summary>
-    Private Sub Button3_Click(sender As Object, e As EventArgs) Handles BtnDesc.Click
+    Private Sub BtnDesc_Click(sender As Object, e As EventArgs) Handles BtnDesc.Click
         Dim tRfc As String = mStrRFCDescartar
         Dim dInput = New FrmInput()
 
