@@ -226,7 +226,7 @@ Public Class FrmOrdenesCompra
                 'Post generated OrdenDeCompra
                 Dim intStrLenOCo As Integer = Encoding.ASCII.GetByteCount(myjsonA)
                 Dim content As New StringContent(myjsonA, System.Text.Encoding.UTF8, "application/json")
-                ServicePointManager.SecurityProtocol = CType(SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Ssl3, SecurityProtocolType)
+                ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Ssl3
                 ServicePointManager.Expect100Continue = True
                 ServicePointManager.DefaultConnectionLimit = 9999
                 ServicePointManager.ServerCertificateValidationCallback = Function(sndr, cert, chain, errors) errors = SslPolicyErrors.None
@@ -241,11 +241,9 @@ Public Class FrmOrdenesCompra
 
                 Dim resp1 As HttpResponseMessage = Nothing
                 resp1 = client.PostAsync(New Uri(strCtlg), content).Result
-                Dim intStatus As String = CType(resp1.StatusCode, String)
-                Dim strReason As String = resp1.StatusCode.ToString()
                 If resp1.IsSuccessStatusCode Then
-                    Dim intStrLenR As String = resp1.Content.ReadAsStringAsync().result
-                    strRes = "POSTED " & strPath & vbCrLf & intOrdenesCompraCant & " Ordenes de Compra, " & intRemisionesCant & " Remisiones, " & intStrLenOCo.ToString("N0") & " bytes." & vbCrLf & intStrLenR
+                    Dim strResponseBody As String = resp1.Content.ReadAsStringAsync().result
+                    strRes = "POSTED " & strPath & vbCrLf & intOrdenesCompraCant & " Ordenes de Compra, " & intRemisionesCant & " Remisiones, " & intStrLenOCo.ToString("N0") & " bytes." & vbCrLf & strResponseBody
                     WriteActivityLog(strRes, 0, Nothing)
                     stw3 = New Stopwatch
                     stw3.Start()
@@ -302,7 +300,7 @@ Public Class FrmOrdenesCompra
                     Dim intStrLenCat As Integer = Encoding.ASCII.GetByteCount(catDeserResponse)
                     stw11.Start()
                     Dim content As New StringContent(catDeserResponse, System.Text.Encoding.UTF8, "application/json")
-                    ServicePointManager.SecurityProtocol = CType(SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Ssl3, SecurityProtocolType)
+                    ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Ssl3
                     ServicePointManager.Expect100Continue = True
                     ServicePointManager.DefaultConnectionLimit = 9999
                     ServicePointManager.ServerCertificateValidationCallback = Function(sndr, cert, chain, errors) errors = SslPolicyErrors.None
@@ -318,11 +316,9 @@ Public Class FrmOrdenesCompra
                     Dim resp1 As HttpResponseMessage = Nothing
                     resp1 = client.PostAsync(New Uri(strCtlg), content).Result
 
-                    Dim intStatus As String = CType(resp1.StatusCode, String)
-                    Dim strReason As String = resp1.StatusCode.ToString()
                     If resp1.IsSuccessStatusCode Then
-                        Dim intStrLenR As String = resp1.Content.ReadAsStringAsync().result
-                        strRes = "POSTED " & strPath & ", " & intStrLenCat.ToString("N0") & " bytes." & vbCrLf & intStrLenR
+                        Dim strResponseBody As String = resp1.Content.ReadAsStringAsync().result
+                        strRes = "POSTED " & strPath & ", " & intStrLenCat.ToString("N0") & " bytes." & vbCrLf & strResponseBody
                         WriteActivityLog(strRes, 0, Nothing)
                     Else
                         strRes = "Error POSTING file: " & strPath & " - Response: " & resp1.StatusCode.ToString() & " - " & resp1.ReasonPhrase
@@ -380,7 +376,7 @@ Public Class FrmOrdenesCompra
                     Dim intStrLenES As Integer = Encoding.ASCII.GetByteCount(entDeserResponseS)
                     stw1.Start()
                     Dim content As New StringContent(entDeserResponseS, System.Text.Encoding.UTF8, "application/json")
-                    ServicePointManager.SecurityProtocol = CType(SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Ssl3, SecurityProtocolType)
+                    ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Ssl3
                     ServicePointManager.Expect100Continue = True
                     ServicePointManager.DefaultConnectionLimit = 9999
                     ServicePointManager.ServerCertificateValidationCallback = Function(sndr, cert, chain, errors) errors = SslPolicyErrors.None
@@ -394,11 +390,9 @@ Public Class FrmOrdenesCompra
                     End If
                     Dim resp1 As HttpResponseMessage = Nothing
                     resp1 = client.PostAsync(New Uri(strEntSal), content).Result
-                    Dim intStatus As String = CType(resp1.StatusCode, String)
-                    Dim strReason As String = resp1.StatusCode.ToString()
                     If resp1.IsSuccessStatusCode Then
-                        Dim intStrLenR As String = resp1.Content.ReadAsStringAsync().result
-                        strRes = "POSTED " & strPath & vbCrLf & intEntradasCant & " Entradas, " & intSalidasCant & " Salidas, " & intStrLenES.ToString("N0") & " bytes." & vbCrLf & intStrLenR
+                        Dim strResponseBody As String = resp1.Content.ReadAsStringAsync().result
+                        strRes = "POSTED " & strPath & vbCrLf & intEntradasCant & " Entradas, " & intSalidasCant & " Salidas, " & intStrLenES.ToString("N0") & " bytes." & vbCrLf & strResponseBody
                         WriteActivityLog(strRes, 0, Nothing)
                         stw3 = New Stopwatch
                         stw3.Start()
@@ -564,7 +558,7 @@ Public Class FrmOrdenesCompra
         command.ExecuteNonQuery()
     End Sub
 
-    Private Sub BGWCompras_DoWork(sender As Object, e As DoWorkEventArgs) Handles BGWOrdenesCompra.DoWork
+    Private Sub BGWOrdenesCompra_DoWork(sender As Object, e As DoWorkEventArgs) Handles BGWOrdenesCompra.DoWork
         ' SaveIni reads the form's controls, so it runs on the form's thread.
         Invoke(New MethodInvoker(AddressOf SaveIni))
         SendFiles("today")
@@ -618,15 +612,10 @@ Public Class FrmOrdenesCompra
 
     Sub SaveOrdenesCompraSQLite(data As String)
 
-        Dim listaOE As ordenesDeCompraResponse
-        listaOE = New ordenesDeCompraResponse
-
-
         Dim ordInt As ordenesDeCompraResponse = JsonConvert.DeserializeObject(Of ordenesDeCompraResponse)(data)
         Dim lista As List(Of ordenDeCompra) = ordInt.ordenes_compra
         Dim listaR As List(Of remision) = ordInt.remisiones
 
-        Dim swN As New Stopwatch
         Dim sw1 As New Stopwatch
         Dim sw2 As New Stopwatch
         Dim recs As Integer
@@ -648,15 +637,7 @@ Public Class FrmOrdenesCompra
 
     Sub SaveEntSalSQLite(data As String)
 
-
-        Dim ordInt As entradasSalidasResponse = JsonConvert.DeserializeObject(Of entradasSalidasResponse)(data)
-
-        Dim listaE As List(Of entrada) = ordInt.entradas
-        Dim listaS As List(Of salida) = ordInt.salidas
-
-        Dim swN As New Stopwatch
         Dim sw1 As New Stopwatch
-        Dim sw2 As New Stopwatch
         Dim recs As Integer
         sw1.Start()
 
