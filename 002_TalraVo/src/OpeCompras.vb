@@ -407,7 +407,7 @@ Public Class OpeCompras
 
                     '--------------------------------------
                     Dim jsonArr As New List(Of contenidoOrdenCompra)
-                    Dim dtSinido As New DataTable
+                    Dim dtSelected As New DataTable
 
                     Dim jsonFacturaArr As New List(Of facturaOrdenCompra)
                     Dim jsonFacturaContenidoArr As List(Of contenidoFactura)
@@ -432,9 +432,9 @@ Public Class OpeCompras
                     rows = dtOpeDoc.Select("OpeDoc_Ord = '" & orRow.Item("OpeOco_Cve").ToString.Substring(4) & "'", "")
 
                     If rows.Count > 0 Then
-                        dtSinido = rows.CopyToDataTable.Copy()
+                        dtSelected = rows.CopyToDataTable.Copy()
 
-                        For Each rwFact As DataRow In dtSinido.Rows
+                        For Each rwFact As DataRow In dtSelected.Rows
                             jsonFacturaContenidoArr = New List(Of contenidoFactura)
 
                             Dim fct1 As Date = rwFact.Item("OpeDoc_Fec")
@@ -511,10 +511,10 @@ Public Class OpeCompras
                     compraStotal = 0
 
                     If rows.Count > 0 Then
-                        dtSinido = rows.CopyToDataTable.Copy()
+                        dtSelected = rows.CopyToDataTable.Copy()
                         compraStotal = 0
 
-                        For Each rwCont As DataRow In dtSinido.Rows
+                        For Each rwCont As DataRow In dtSelected.Rows
                             Dim unidad As String
                             If idxOpeIns.TryGetValue(rwCont.Item("OpeMoc_Ins"), rwPlu) Then
                                 unidad = rwPlu.Item(2)

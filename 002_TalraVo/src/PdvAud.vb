@@ -445,7 +445,7 @@ Public Class PdvAud
         '
         Try
             '
-            Dim strSqlDropFilter As String = String.Empty
+            Dim strBDPdvAuditoria As String = String.Empty
             Dim strFileNom As String = String.Empty
             '
             If fecha = "today" Then
@@ -453,7 +453,7 @@ Public Class PdvAud
             End If
             ' The backup restores under its own database name, BDPdv plus the date plus _Aud, so
             ' the live BDPdv is never overwritten.
-            strSqlDropFilter = "BDPdv" & fecha & "_Aud"
+            strBDPdvAuditoria = "BDPdv" & fecha & "_Aud"
             strFileNom = "BK" & fecha & ".zip"
             Dim fchVta As New DateTime
             Dim fchDSerial As New DateTime
@@ -462,7 +462,7 @@ Public Class PdvAud
             ' Backups are looked for in a folder named after the four-digit year, as BK plus the
             ' date plus .zip.
             Dim strFileBak As String = "C:\SierraBDBak\Pdv\" & fchDSerial.Year.ToString.PadLeft(4, "0") & "\" & strFileNom
-            Dim mStrBDPdvConn As String = "Server=" & mStrPdvSvrSQL & ";uid=" & mStrSQLUser & ";pwd=" & mStrSQLPassword & ";database=BDPdv;Connection Timeout=10"
+            Dim strBDPdvConn As String = "Server=" & mStrPdvSvrSQL & ";uid=" & mStrSQLUser & ";pwd=" & mStrSQLPassword & ";database=BDPdv;Connection Timeout=10"
             '
             '
             PdvDataTables = False
@@ -470,18 +470,18 @@ Public Class PdvAud
             If IO.File.Exists(strFileBak) Then
                 '
                 Directory.CreateDirectory(mPathAppDocs & "tmpBD\")
-                If SQLCmdDrop(strSqlDropFilter) Then
-                    If Extract7z(strFileBak, mPathAppDocs & "tmpBD\" & strSqlDropFilter, "") Then
-                        If SQLCmdAttach(strSqlDropFilter) Then
-                            mStrBDPdvConn = "Server=" & mStrPdvSvrSQL & ";uid=" & mStrSQLUser & ";pwd=" & mStrSQLPassword & ";database=" & strSqlDropFilter & ";Connection Timeout=10"
-                            PdvDataTables = ReadTables(mStrBDPdvConn)
+                If SQLCmdDrop(strBDPdvAuditoria) Then
+                    If Extract7z(strFileBak, mPathAppDocs & "tmpBD\" & strBDPdvAuditoria, "") Then
+                        If SQLCmdAttach(strBDPdvAuditoria) Then
+                            strBDPdvConn = "Server=" & mStrPdvSvrSQL & ";uid=" & mStrSQLUser & ";pwd=" & mStrSQLPassword & ";database=" & strBDPdvAuditoria & ";Connection Timeout=10"
+                            PdvDataTables = ReadTables(strBDPdvConn)
                         End If
                     End If
                 End If
                 '
             ElseIf fchDSerial = Date.Today Then
                 '
-                PdvDataTables = ReadTables(mStrBDPdvConn)
+                PdvDataTables = ReadTables(strBDPdvConn)
                 '
             Else
                 '

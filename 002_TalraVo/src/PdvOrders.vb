@@ -23,13 +23,13 @@ Public Class PdvOrders
 
 
     Public Function GetOrders(ByVal strguid As String, ByVal strip As String, ByVal uri As String, ByVal userid As String, ByVal username As String, ByVal method As String)
-        Dim tmpTiket As PdvOrders_Structures.OrdersInternal = CreateOrders()
+        Dim objOrdersInternal As PdvOrders_Structures.OrdersInternal = CreateOrders()
 
         userid = userid.Trim()
         ' The log line is written after the orders are built, so failed requests are logged as
         ' well.
         WriteActivityLog("SessionID: " & strguid & " -- " & strip & " -- User: " & username & " -- Uri: " & uri & " -- Method: " & method & " -- Orders.", 1, Nothing)
-        Return JsonConvert.SerializeObject(tmpTiket, Formatting.Indented).ToString()
+        Return JsonConvert.SerializeObject(objOrdersInternal, Formatting.Indented).ToString()
     End Function
 
 
